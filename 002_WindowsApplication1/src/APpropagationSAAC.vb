@@ -131,6 +131,11 @@ Public Class APpropagationSAAC
     Dim cellLength As Double
     Public SAlength As Double = 40
     Public AClength As Double = 120
+    Dim sumQ As Double
+    Dim originalCm_SA As Double = 32
+    Dim originalGgap_SA As Double = 90
+    Dim originalCm_AC As Double = 48
+    Dim originalGgap_AC As Double = 60 * 10
 
     ''' <summary>
     ''' Each Start recreates all cells, reloads them from the CSV files or the built-in defaults,
@@ -470,7 +475,7 @@ Public Class APpropagationSAAC
                 AC(n).Ki = dt(38)
                 AC(n).Nai = dt(39)
                 AC(n).totCa_cyt = dt(40)
-                AC(n).Caf_SRrel = dt(41)
+                AC(n).totCa_SRrel = dt(41)
                 AC(n).Ca_SRup = dt(42)
 
             Next
