@@ -59,7 +59,7 @@ Public Class CSVRWTests
             """2"",""141"",""20"",""-81"","""","})
         Dim cell As New ACellmodel With {.Nai = 9, .Cm = 30}
 
-        ReadCSV(path, cell, {"Vm", "Ki", "Nai"})
+        Assert.Equal(0, Answered(Sub() ReadCSV(path, cell, {"Vm", "Ki", "Nai"})))
         Assert.Equal(-81.0, cell.Vm)
         Assert.Equal(141.0, cell.Ki)
         Assert.Equal(9.0, cell.Nai)
@@ -80,7 +80,7 @@ Public Class CSVRWTests
         WriteCsv(path, 2, cells, 1, names)
 
         Dim loaded = {New ACellmodel, New ACellmodel, New ACellmodel}
-        ReadCSV(path, loaded, names)
+        Assert.Equal(0, Answered(Sub() ReadCSV(path, loaded, names)))
         For n = 0 To 2
             Assert.Equal(-70.0 - n, loaded(n).Vm)
             Assert.Equal(130.0 + n, loaded(n).Ki)

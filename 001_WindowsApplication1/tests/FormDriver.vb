@@ -1,30 +1,44 @@
 ''' <summary>
-''' Clicks a form's Start as a user would. While the run lasts, a timer answers every message box
-''' that opens (the count is returned) and clicks Reset once stopWhen returns True.
+''' Drives the forms as a user would, and answers the message boxes that open on the way.
 ''' </summary>
 Public Module FormDriver
 
-    Public Function Run(start As Button, reset As Button, stopWhen As Func(Of Boolean)) As Integer
-        Dim answered As Integer = 0
-        Dim stopped As Boolean = False
+    ''' <summary>
+    ''' Runs the action while a timer answers every message box that opens and calls tick; returns
+    ''' how many message boxes it answered.
+    ''' </summary>
+    Public Function Answered(action As Action, Optional tick As Action = Nothing) As Integer
+        Dim count As Integer = 0
         Dim ticker As New Timer With {.Interval = 1}
         AddHandler ticker.Tick,
             Sub()
                 For Each box As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                    If box.Visible AndAlso box IsNot start.FindForm() Then
+                    If box.Visible AndAlso box.Modal Then
                         box.Close()
-                        answered += 1
+                        count += 1
                     End If
                 Next
-                If Not stopped AndAlso stopWhen() Then
-                    stopped = True
-                    reset.PerformClick()
-                End If
+                If tick IsNot Nothing Then tick()
             End Sub
         ticker.Start()
-        start.PerformClick()
-        ticker.Dispose()
-        Return answered
+        Try
+            action()
+        Finally
+            ticker.Dispose()
+        End Try
+        Return count
+    End Function
+
+    ''' <summary>Clicks Start, and Reset once stopWhen returns True during the run.</summary>
+    Public Function Run(start As Button, reset As Button, stopWhen As Func(Of Boolean)) As Integer
+        Dim stopped As Boolean = False
+        Return Answered(AddressOf start.PerformClick,
+                        Sub()
+                            If Not stopped AndAlso stopWhen() Then
+                                stopped = True
+                                reset.PerformClick()
+                            End If
+                        End Sub)
     End Function
 
     ''' <summary>How many pixels of the picture box, as it paints now, have the colour.</summary>
