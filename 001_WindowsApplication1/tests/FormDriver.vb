@@ -41,6 +41,14 @@ Public Module FormDriver
                         End Sub)
     End Function
 
+    ''' <summary>Asserts that each box shows a finite number, a velocity with its unit.</summary>
+    Public Sub AssertShowsFiniteNumbers(ParamArray boxes As TextBox())
+        For Each box In boxes
+            Dim value = Double.Parse(box.Text.Replace("cm/s", ""))
+            Assert.False(Double.IsNaN(value) OrElse Double.IsInfinity(value), box.Name & " shows " & box.Text)
+        Next
+    End Sub
+
     ''' <summary>How many pixels of the picture box, as it paints now, have the colour.</summary>
     Public Function Pixels(box As PictureBox, colour As Color) As Integer
         Dim count As Integer = 0

@@ -36,10 +36,7 @@ Public Class ProtocolSAACTests
 
         Assert.True(form.cbStart.Visible)
         Assert.InRange(form.sweepTime, 800.0, 800.1)
-        For Each box In {form.txtSAV, form.txtACV, form.txtNai, form.txtKi, form.txtsumQ}
-            Dim value = Double.Parse(box.Text.Replace("cm/s", ""))
-            Assert.False(Double.IsNaN(value) OrElse Double.IsInfinity(value), box.Name & " shows " & box.Text)
-        Next
+        AssertShowsFiniteNumbers(form.txtSAV, form.txtACV, form.txtNai, form.txtKi, form.txtsumQ)
         For i = 1 To 80
             Assert.True(form.SA(i).detected AndAlso form.AC(i).detected, "cell " & i & " fired")
             Assert.False(Double.IsNaN(form.SA(i).Vm) OrElse Double.IsNaN(form.AC(i).Vm), "cell " & i & " Vm")

@@ -48,10 +48,7 @@ Public Class APpropagationSAACTests
         Assert.Equal(2, Run(Function() False))
 
         Assert.True(form.cbStart.Visible)
-        For Each box In {form.txtSAV, form.txtACV, form.txtNai, form.txtKi, form.txtsumQ}
-            Dim value = Double.Parse(box.Text.Replace("cm/s", ""))
-            Assert.False(Double.IsNaN(value) OrElse Double.IsInfinity(value), box.Name & " shows " & box.Text)
-        Next
+        AssertShowsFiniteNumbers(form.txtSAV, form.txtACV, form.txtNai, form.txtKi, form.txtsumQ)
         For i = 1 To 40
             Assert.True(form.SA(i).detected AndAlso form.AC(i).detected, "cell " & i & " fired")
         Next
