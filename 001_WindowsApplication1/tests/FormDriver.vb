@@ -49,6 +49,19 @@ Public Module FormDriver
         Next
     End Sub
 
+    ''' <summary>
+    ''' Asserts that the plot holds red (atrial) points, and that Erase removes them and redraws
+    ''' the cyan grid.
+    ''' </summary>
+    Public Sub AssertEraseClearsThePlot(eraseButton As Button, plot As PictureBox)
+        Assert.NotEqual(0, Pixels(plot, Color.Red))
+
+        eraseButton.PerformClick()
+
+        Assert.Equal(0, Pixels(plot, Color.Red))
+        Assert.NotEqual(0, Pixels(plot, Color.Cyan))
+    End Sub
+
     ''' <summary>How many pixels of the picture box, as it paints now, have the colour.</summary>
     Public Function Pixels(box As PictureBox, colour As Color) As Integer
         Dim count As Integer = 0

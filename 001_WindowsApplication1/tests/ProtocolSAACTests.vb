@@ -110,12 +110,7 @@ Public Class ProtocolSAACTests
     <Fact>
     Public Sub EraseClearsThePlotsAndRedrawsTheAxes()
         Run(Function() form.sweepTime > 5)
-        Assert.NotEqual(0, Pixels(form.PBpotential, Color.Red))
-
-        form.cbErase.PerformClick()
-
-        Assert.Equal(0, Pixels(form.PBpotential, Color.Red))
-        Assert.NotEqual(0, Pixels(form.PBpotential, Color.Cyan))
+        AssertEraseClearsThePlot(form.cbErase, form.PBpotential)
     End Sub
 
     <Fact>

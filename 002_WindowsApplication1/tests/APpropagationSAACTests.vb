@@ -124,12 +124,7 @@ Public Class APpropagationSAACTests
         Assert.True(form.cbStart.Visible)
         Assert.True(form.sweepTime > 800, "Reset pushed the sweep past its end")
         Assert.False(form.AC(1).detected, "the run went on until the atrial chain fired")
-        Assert.NotEqual(0, Pixels(form.PBpotential, Color.Red))
-
-        form.cbErase.PerformClick()
-
-        Assert.Equal(0, Pixels(form.PBpotential, Color.Red))
-        Assert.NotEqual(0, Pixels(form.PBpotential, Color.Cyan))
+        AssertEraseClearsThePlot(form.cbErase, form.PBpotential)
     End Sub
 
     <Fact>
