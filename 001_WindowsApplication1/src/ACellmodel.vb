@@ -567,7 +567,7 @@ Public Class ACellmodel
         CCa_CaL = 1 - U_CaL - UCa_CaL - cC_CaL
         dU_CaLdt = (kCU_CaL * cC_CaL + kUCaU_CaL * UCa_CaL) - (kUC_CaL + kUUCa_CaL * (srkCabindsite * O_CaL + Caf_cyt * (1 - O_CaL))) * U_CaL
         dUCa_CaLdt = (kUUCa_CaL * (srkCabindsite * O_CaL + Caf_cyt * (1 - O_CaL)) * U_CaL + kCCaUCa_CaL * CCa_CaL) - (kUCaU_CaL + kUCaCCa_CaL) * UCa_CaL
-        dcC_CaLdt = (kUC_CaL * U_CaL + kCCaC_CaL * CCa_CaL) - (kCU_CaL + kCCCa_CaL * (srkCabindsite * O_CaL)) * cC_CaL
+        dcC_CaLdt = (kUC_CaL * U_CaL + kCCaC_CaL * CCa_CaL) - (kCU_CaL + kCCCa_CaL * (srkCabindsite * O_CaL + Caf_cyt * (1 - O_CaL))) * cC_CaL
 
         dus_CaLdt = kslowf_CaL * (1 - us_CaL) - kslowb_CaL * us_CaL
 

@@ -167,6 +167,7 @@ Public Class CSVRW
                 Else
                     counter = -1
                 End If
+                listOfCounters(index) = counter
 
             Else
                 writer = New StreamWriter(filepath, True, SHIFT_JIS)

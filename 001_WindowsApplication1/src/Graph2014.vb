@@ -24,6 +24,7 @@ Public Class Graph2014
         ' The bitmap is sized from the client area only here; resizing the box later does not
         ' enlarge it.
         picImg = New Bitmap(PB.ClientRectangle.Width, PB.ClientRectangle.Height, g_origin)
+        g_origin.Dispose()
 
         ' Interval is an Integer, so 1000 / 30 = 33.33 is stored as 33 ms, at most about 30
         ' repaints per second.
@@ -111,7 +112,10 @@ Public Class Graph2014
         X = GOriginX
         Y = GOriginY + UnitY * (maxY - minY)
         g.DrawString(gTitle, fnt, brs, X, Y - CInt(FontSize * 0.5))
-
+        pen_c.Dispose()
+        pen_k.Dispose()
+        fnt.Dispose()
+        brs.Dispose()
 
         'バッファクリア
         flushTimer.Enabled = True
@@ -255,11 +259,10 @@ Public Class Graph2014
     End Sub
 
     ''' <summary>
-    ''' VB converts True to -1 and False to 0. Only 0 makes the main overload compute the total
-    ''' itself.
+    ''' With percent True the values are drawn as percentages of the sum of their absolute values.
     ''' </summary>
-    Public Sub plotArea(ByVal valueX As Double, ByVal currentsArray() As Double, ByVal colorsArray() As Pen, ByVal total As Boolean)
-        plotArea(valueX, currentsArray, colorsArray, True, total)
+    Public Sub plotArea(ByVal valueX As Double, ByVal currentsArray() As Double, ByVal colorsArray() As Pen, ByVal percent As Boolean)
+        plotArea(valueX, currentsArray, colorsArray, percent, 0.0)
     End Sub
 
     ''' <summary>
@@ -344,16 +347,16 @@ Public Class Graph2014
         End Sub
 
         ''' <summary>
-        ''' The range widens from the values seen, and a value that raises the maximum is not
-        ''' checked against the minimum. After 10 then 2, the value 6 gives Round(4 / 8 * 255) =
-        ''' 128, colour (128, 0, 127). When min equals max, 0/0 gives NaN, which the clamps do not
-        ''' catch.
+        ''' The range widens from the values seen. After 10 then 2, the value 6 gives Round(4 / 8 *
+        ''' 255) = 128, colour (128, 0, 127). When min equals max, as for the first value, 0/0 gives
+        ''' NaN, which is drawn blue like the minimum.
         ''' </summary>
         Public Function Pen(ByVal gradientVariable As Double) As Object
 
             If (gradientVariable >= maxGradient) Then
                 maxGradient = gradientVariable
-            ElseIf (gradientVariable < minGradient) Then
+            End If
+            If (gradientVariable < minGradient) Then
                 minGradient = gradientVariable
             End If
 
@@ -361,7 +364,7 @@ Public Class Graph2014
 
             If (colorValue > 255) Then
                 colorValue = 255
-            ElseIf (colorValue < 0) Then
+            ElseIf (colorValue < 0 OrElse Double.IsNaN(colorValue)) Then
                 colorValue = 0
             End If
 

@@ -26,7 +26,7 @@ Public Class ProtocolSAAC
     Public BlueBrush As New SolidBrush(Color.Blue)
     Public BlackBrush As New SolidBrush(Color.Black)
     Public GreenBrush As New SolidBrush(Color.Green)
-    Public ChocolateBrush As New SolidBrush(Color.Green)
+    Public ChocolateBrush As New SolidBrush(Color.Chocolate)
 
     '*****************************************
     Public gradient As New Graph2014.GradientPen(3)
@@ -278,8 +278,9 @@ Public Class ProtocolSAAC
     Private Sub ReadCSV_SA()
         Dim fpath As String
         fpath = IO.Path.Combine(Application.StartupPath, FileNameSA)
+        Dim reader As IO.StreamReader = Nothing
         Try
-            Dim reader As IO.StreamReader = New IO.StreamReader(fpath)
+            reader = New IO.StreamReader(fpath)
             Dim i As Integer
             For i = 1 To Nc_SA
                 Dim stCsv(50) As String
@@ -414,7 +415,9 @@ Public Class ProtocolSAAC
             Next
 
         Finally
-
+            If reader IsNot Nothing Then
+                reader.Close()
+            End If
         End Try
 
     End Sub
@@ -472,7 +475,7 @@ Public Class ProtocolSAAC
                 AC(i).Ki = stCsv(38)
                 AC(i).Nai = stCsv(39)
                 AC(i).totCa_cyt = stCsv(40)
-                AC(i).Caf_SRrel = stCsv(41)
+                AC(i).totCa_SRrel = stCsv(41)
                 AC(i).Ca_SRup = stCsv(42)
 
             Next
@@ -815,7 +818,8 @@ Public Class ProtocolSAAC
     End Sub
 
     Private Sub cbErase_Click(sender As System.Object, e As System.EventArgs) Handles cbErase.Click
-
+        ' The graphs are built by the first Start; before it there is nothing to erase.
+        If graphCurrent Is Nothing Then Exit Sub
 
         graphCurrent.Clear()
         graphVm.Clear()

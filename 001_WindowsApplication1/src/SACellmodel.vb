@@ -838,10 +838,9 @@ Public Class SACellmodel
         CCa_CaL = 1 - U_CaL - UCa_CaL - cC_CaL
 
         Dim caSensed As Double = srkCabindsite * O_CaL + Caf_cyt * (1 - O_CaL)
-        Dim caOpen As Double = srkCabindsite * O_CaL
         dU_CaLdt = kCU_CaL * cC_CaL + kUCaU_CaL * UCa_CaL - (kUC_CaL + kUUCa_CaL * caSensed) * U_CaL
         dUCa_CaLdt = kUUCa_CaL * caSensed * U_CaL + kCCaUCa_CaL * CCa_CaL - (kUCaU_CaL + kUCaCCa_CaL) * UCa_CaL
-        dcC_CaLdt = kUC_CaL * U_CaL + kCCaC_CaL * CCa_CaL - (kCU_CaL + kCCCa_CaL * caOpen) * cC_CaL
+        dcC_CaLdt = kUC_CaL * U_CaL + kCCaC_CaL * CCa_CaL - (kCU_CaL + kCCCa_CaL * caSensed) * cC_CaL
 
         'based on whole cell voltage
         dus_CaLdt = kslowf_CaL * (1 - us_CaL) - kslowb_CaL * us_CaL 'where us_CaL......Vm- Voltage Dep.

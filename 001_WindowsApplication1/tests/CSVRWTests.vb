@@ -49,6 +49,11 @@ Public Class CSVRWTests
             WriteCsvByTime(path, time, cell, 0.5, names)
         Next
         Assert.Equal({0.6, 1.1}, Times(path))
+
+        ' A new file on the same path counts its periods from its own start.
+        CreateNewCsvByTime(path, 0, cell, 0.5, names)
+        WriteCsvByTime(path, 0.6, cell, 0.5, names)
+        Assert.Equal({0.6}, Times(path))
     End Sub
 
     <Fact>

@@ -109,6 +109,8 @@ Public Class ProtocolSAACTests
 
     <Fact>
     Public Sub EraseClearsThePlotsAndRedrawsTheAxes()
+        ' Before the first Start there is nothing to erase.
+        form.cbErase.PerformClick()
         Run(Function() form.sweepTime > 5)
         AssertEraseClearsThePlot(form.cbErase, form.PBpotential)
     End Sub

@@ -766,7 +766,9 @@ Public Class APpropagationSAAC
 
     Private Sub cbErase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cbErase.Click
         ' Clears only the gap-current, potential and cell-strip plots. The two Im plots and the
-        ' velocity plot keep their points.
+        ' velocity plot keep their points. The graphs are built by the first Start; before it there
+        ' is nothing to erase.
+        If graphCurrent Is Nothing Then Exit Sub
         graphCurrent.Clear()
         graphVm.Clear()
         graphArray.Clear()

@@ -550,7 +550,7 @@ Public Class SACellmodel
         ' Change in U-type Gating Variable (1/ms) in R-U-UCa-CCa-C Model.
         dUCa_CaLdt = kUUCa_CaL * (srkCabindsite * O_CaL + Caf_cyt * (1 - O_CaL)) * U_CaL + kCCaUCa_CaL * CCa_CaL - (kUCaU_CaL + kUCaCCa_CaL) * UCa_CaL
         ' Change in UCa-type Gating Variable (1/ms) in R-U-UCa-CCa-C Model.
-        dcC_CaLdt = kUC_CaL * U_CaL + kCCaC_CaL * CCa_CaL - (kCU_CaL + kCCCa_CaL * (srkCabindsite * O_CaL)) * cC_CaL
+        dcC_CaLdt = kUC_CaL * U_CaL + kCCaC_CaL * CCa_CaL - (kCU_CaL + kCCCa_CaL * (srkCabindsite * O_CaL + Caf_cyt * (1 - O_CaL))) * cC_CaL
         ' Change in C-type Gating Variable (1/ms) in R-U-UCa-CCa-C Model.
         dus_CaLdt = kslowf_CaL * (1 - us_CaL) - kslowb_CaL * us_CaL
         ' Exponential Voltage- and Time-dependent Inactivation Variable (Dimensionless).
@@ -817,7 +817,7 @@ Public Class SACellmodel
     '-------------------------------------------
     Sub calculateRyR()
         'Ca Release from RyR, IrelRyR, Formulation
-        kCO_RyR = (SingleICaL * O_CaL * (U_CaL + UCa_CaL) * us_Na * ActivationFactorRyR) + (280000 * (Caf_cyt ^ 2))
+        kCO_RyR = (SingleICaL * O_CaL * (U_CaL + UCa_CaL) * us_CaL * ActivationFactorRyR) + (280000 * (Caf_cyt ^ 2))
         ' Maximum Rate of Transition from Closed to Open State (1/ms) in Ryanodine Receptor Channels.
         kOI_RyR = 0.08 / (1 + 0.36 / Caf_SRrel)
         ' Rate of Transition from Open to Inactivated State (1/ms) in Ryanodine Receptor Channels.

@@ -120,6 +120,8 @@ Public Class APpropagationSAACTests
 
     <Fact>
     Public Sub ResetEndsTheRunEarlyAndEraseClearsThePlots()
+        ' Before the first Start there is nothing to erase.
+        form.cbErase.PerformClick()
         Run(Function() form.sweepTime > 5)
         Assert.True(form.cbStart.Visible)
         Assert.True(form.sweepTime > 800, "Reset pushed the sweep past its end")
