@@ -611,7 +611,7 @@ Public Class SACellmodel
         dus_stdt = alfaus_st * (1 - us_st) - betaus_st * us_st
         IstNainf = PstNa * NaCF
         ' Maximum Na Ion Current at Steady State (amp/F).
-        IstKinf = CType((RstK * PstNa * KCF), Single)
+        IstKinf = RstK * PstNa * KCF
         ' Maximum K Ion Current at Steady State (amp/F).
         IstNa = IstNainf * (d_st * f_st * us_st)
         ' Na Ion Part of Transient Outward Current (amp/F).
@@ -629,7 +629,7 @@ Public Class SACellmodel
         ' Backward Rate Constant From Open to Close States (1/ms).
         myuf_ha = 1 / (45000000 * Math.Exp((Vm - vshift_ha) / 8) + 500 * Math.Exp((Vm - vshift_ha) / 200))
         ' Forward Rate Constant From Close 1 to Close 2 States (1/ms).
-        Lamdaf_ha = CType((1 / (10.5 * Math.Exp((Vm - vshift_ha) / -16.4) + 0.4 * Math.Exp((Vm - vshift_ha) / -400))), Single)
+        Lamdaf_ha = 1 / (10.5 * Math.Exp((Vm - vshift_ha) / -16.4) + 0.4 * Math.Exp((Vm - vshift_ha) / -400))
         ' Backward Rate Constant From Close 1 to Close 2 States (1/ms).
         dC1_hadt = Lamdaf_ha * C2_ha - myuf_ha * C1_ha
         dC2_hadt = myuf_ha * C1_ha + betaf_ha * O1_ha - (Lamdaf_ha + alfaf_ha) * C2_ha
@@ -657,7 +657,7 @@ Public Class SACellmodel
         GIK1 = 0.1 * ((Ke / 5.4) ^ 0.4)
         ' IK1 is Single, so the result is rounded to about seven significant digits. The same
         ' holds for ICaT, IstKinf, IKsK, Lamdaf_ha and kOI_RyR.
-        IK1 = CType((GIK1 * (Vm - EK) * (fracO ^ 4 + (8 / 3) * (fracO ^ 3) * fracB + 2 * (fracO ^ 2) * (fracB ^ 2)) * O_K1), Single)
+        IK1 = GIK1 * (Vm - EK) * (fracO ^ 4 + (8 / 3) * (fracO ^ 3) * fracB + 2 * (fracO ^ 2) * (fracB ^ 2)) * O_K1
     End Sub
     '-----------------------------------------------
     Sub calculateIKs()
@@ -674,7 +674,7 @@ Public Class SACellmodel
         ' IKs Gating Variable for Activation Process, V-dependent (Dimensionless).
         dy2_Ksdt = alfac_Ks * (1 - y2_Ks) - betac_Ks * y2_Ks
         ' IKs Gating Variable for Inactivation Process, [Ca]i-dependent (Dimensionless).
-        IKsK = CType((PIKsK * KCF * (y1_Ks ^ 2) * (0.9 * y2_Ks + 0.1)), Single)
+        IKsK = PIKsK * KCF * (y1_Ks ^ 2) * (0.9 * y2_Ks + 0.1)
         ' K Ion Part of the IKs Current (amp/F).
         IKsNa = RGIKsNa * PIKsK * NaCF * (y1_Ks ^ 2) * (0.9 * y2_Ks + 0.1)
         ' Na Ion Part of the IKs Current (amp/F).
