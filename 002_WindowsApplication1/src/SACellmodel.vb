@@ -72,7 +72,7 @@ Public Class SACellmodel
     Public BathDiffusion As Double = 0.002
     Public KmEGTA As Double = 1.995E-08
     Public KmTRPN As Double = 0.0005
-    Public KmCMDN As Double = 0.0023799999999999997
+    Public KmCMDN As Double = 2.38 * 0.001
     Public CMDNalfa As Double = 100
     Public CMDNbeta As Double = 0.238
     Public KmCSQN As Double = 0.8
