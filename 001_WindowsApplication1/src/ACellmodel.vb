@@ -866,12 +866,9 @@ Public Class ACellmodel
     End Sub
 
     Public Sub Igapjunc(ByRef Igj As Double, ByVal gGap As Double, ByVal Vma As Double, ByVal Vmb As Double, ByVal Ka As Double, ByVal Kb As Double)
-        Dim temp3 As Double
-
-        ' Equal K on both sides makes this term 0, and the current is then purely ohmic. A zero
-        ' concentration makes the log infinite.
-        temp3 = RTF * Log(Ka / Kb)
-        Igj = gGap * (Vma - Vmb + temp3)
+        ' Equal K on both sides makes the log term 0, and the current is then purely ohmic. A
+        ' zero concentration makes the log infinite.
+        Igj = gGap * (Vma - Vmb + RTF * Log(Ka / Kb))
 
     End Sub
 

@@ -639,9 +639,7 @@ Public Class SACellmodel
     ''' - Vmb). Ka and Kb must be positive.
     ''' </summary>
     Public Sub Igapjunc(ByRef Igj As Double, ByVal gGap As Double, ByVal Vma As Double, ByVal Vmb As Double, ByVal Ka As Double, ByVal Kb As Double)
-        Dim RTFk As Double
-        RTFk = RTF * Math.Log(Ka / Kb)
-        Igj = gGap * (Vma - Vmb + RTFk)
+        Igj = gGap * (Vma - Vmb + RTF * Math.Log(Ka / Kb))
 
     End Sub
 
