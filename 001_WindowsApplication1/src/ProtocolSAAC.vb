@@ -664,22 +664,22 @@ Public Class ProtocolSAAC
         graphVm.PlotFillPoint(sweepTime, AC(80).Vm, RedBrush, 2)
 
         graphCurrent.PlotFillPoint(sweepTime, SA(Nc_SA).IgapK, BlackBrush, 3)
-        Dim totIgap0 As Double = 0.0
+        Dim totIha As Double = 0.0
         graphCurrent.PlotFillPoint(sweepTime, SA(Nc_SA).Ibnsc, RedBrush, 3)
         ' Stacked sum of Iha from SA(80) down to SA(75). Each plotted point adds one more cell to
         ' the running total.
-        totIgap0 = totIgap0 + SA(80).Iha
-        graphCurrent.PlotFillPoint(sweepTime, totIgap0, ChocolateBrush, 3)
-        totIgap0 = totIgap0 + SA(79).Iha
-        graphCurrent.PlotFillPoint(sweepTime, totIgap0, ChocolateBrush, 3)
-        totIgap0 = totIgap0 + SA(78).Iha
-        graphCurrent.PlotFillPoint(sweepTime, totIgap0, ChocolateBrush, 3)
-        totIgap0 = totIgap0 + SA(77).Iha
-        graphCurrent.PlotFillPoint(sweepTime, totIgap0, ChocolateBrush, 3)
-        totIgap0 = totIgap0 + SA(76).Iha
-        graphCurrent.PlotFillPoint(sweepTime, totIgap0, ChocolateBrush, 3)
-        totIgap0 = totIgap0 + SA(75).Iha
-        graphCurrent.PlotFillPoint(sweepTime, totIgap0, ChocolateBrush, 3)
+        totIha = totIha + SA(80).Iha
+        graphCurrent.PlotFillPoint(sweepTime, totIha, ChocolateBrush, 3)
+        totIha = totIha + SA(79).Iha
+        graphCurrent.PlotFillPoint(sweepTime, totIha, ChocolateBrush, 3)
+        totIha = totIha + SA(78).Iha
+        graphCurrent.PlotFillPoint(sweepTime, totIha, ChocolateBrush, 3)
+        totIha = totIha + SA(77).Iha
+        graphCurrent.PlotFillPoint(sweepTime, totIha, ChocolateBrush, 3)
+        totIha = totIha + SA(76).Iha
+        graphCurrent.PlotFillPoint(sweepTime, totIha, ChocolateBrush, 3)
+        totIha = totIha + SA(75).Iha
+        graphCurrent.PlotFillPoint(sweepTime, totIha, ChocolateBrush, 3)
         graphImSA1.PlotFillPoint(sweepTime, SA(Nc_SA).IKr, GreenBrush, 3)
         graphImSA1.PlotFillPoint(sweepTime, SA(Nc_SA).ICaL, BlackBrush, 3)
         graphImSA1.PlotFillPoint(sweepTime, SA(1).Iha, RedBrush, 3)
