@@ -122,7 +122,7 @@ Public Class ProtocolSAAC
     Public ACGgap As Double
     Public SAGgap As Double
     '*******************************************************
-    Public FirstDefinition As Boolean = "true"
+    Public FirstDefinition As Boolean = True
 
     Private Sub cbStart_Click(sender As System.Object, e As System.EventArgs) Handles cbStart.Click
         Dim i As Integer
