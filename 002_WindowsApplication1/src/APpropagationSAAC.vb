@@ -574,7 +574,7 @@ Public Class APpropagationSAAC
         AC(Nc_AC).IgapK = 0.0
         ' Adds up the charge through the SA40-AC1 junction over the whole sweep. It is reset to 0
         ' on each Start and shown in txtsumQ.
-        sumQ = sumQ + SA(Nc_SA).IgapK * dt / 96.4867
+        sumQ = sumQ + SA(Nc_SA).IgapK * dt / AC(1).F
 
         ' SA(1) has no left neighbour, so its external current is only its own junction term.
         SA(1).IextK = SA(1).IgapK
@@ -656,12 +656,12 @@ Public Class APpropagationSAAC
         graphImSA1.PlotFillPoint(sweepTime, SA(Nc_SA - 10).Iha, RedBrush, 3)
         graphImSA1.PlotFillPoint(sweepTime, SA(Nc_SA).Iha, RedBrush, 3)
 
-        ' Nc_AC - 39 is atrial cell 1. Its currents are scaled by the last cell's Cm, which equals
-        ' every atrial cell's Cm after ReadForm.
-        graphImACNc.PlotFillPoint(sweepTime, AC(Nc_AC - 39).ICaL * AC(Nc_AC).Cm, BlackBrush, 3)
-        graphImACNc.PlotFillPoint(sweepTime, AC(Nc_AC - 39).IKr * AC(Nc_AC).Cm, GreenBrush, 3)
-        graphImACNc.PlotFillPoint(sweepTime, AC(Nc_AC - 39).IKpl * AC(Nc_AC).Cm, RedBrush, 3)
-        graphImACNc.PlotFillPoint(sweepTime, AC(Nc_AC - 39).IK1 * AC(Nc_AC).Cm, BlueBrush, 3)
+        ' Atrial cell 1's currents are scaled by the last cell's Cm, which equals every atrial
+        ' cell's Cm after ReadForm.
+        graphImACNc.PlotFillPoint(sweepTime, AC(1).ICaL * AC(Nc_AC).Cm, BlackBrush, 3)
+        graphImACNc.PlotFillPoint(sweepTime, AC(1).IKr * AC(Nc_AC).Cm, GreenBrush, 3)
+        graphImACNc.PlotFillPoint(sweepTime, AC(1).IKpl * AC(Nc_AC).Cm, RedBrush, 3)
+        graphImACNc.PlotFillPoint(sweepTime, AC(1).IK1 * AC(Nc_AC).Cm, BlueBrush, 3)
     End Sub
     Private Sub ReadForm()
         ' Text-to-Double conversion. Non-numeric input throws here.
